@@ -1,0 +1,93 @@
+using System;
+using System.Diagnostics;
+using System.Net.Sockets;
+
+namespace P400DORMENEX
+{
+    enum fnName : byte
+    {
+        Sale = 0x01,
+        Ping = 0x02,
+        Cash = 0x03,
+        Refund = 0x04,
+        CashBack = 0x05,
+        Void = 0x06,
+        BalanceInquiry = 0x07,
+        PinChange = 0x08,
+        Logon = 0x09,
+        PreAuthorization = 0x0a,
+        Completion = 0x0b,
+        Payment = 0x0c,
+        Deposit = 0x0d,
+        IDCard = 0x0e,
+        UMoney = 0x0f,
+        Settlement = 0x10,
+        UMoneySettle = 0x11,
+        EwkDownload = 0x12,
+        KeyDownload = 0x13,
+        HSMDownload = 0x14,
+        CardAcquisition = 0x15,
+        LastTransaction = 0x16,
+        BatchTotal = 0x21,
+        Abort = 0x25,
+        Iso8583 = 0x99,
+        
+    };
+
+    //send tags to ECR and also as setvalue index from ECR  
+    public enum ECRField
+    {
+        PAN = 0xDF02,
+        TransAmount = 0xDF04,
+        CardType = 0xDF05,
+        TraceNumber = 0xDF0B,
+        Time = 0xDF0C,
+        Date = 0xDF0D,
+        ExpiryDate = 0xDF0E,
+        EntryMode = 0xDF16,
+        RRN = 0xDF25,
+        AuthCode = 0xDF26,
+        RespCode = 0xDF27,
+        HostRespCode = 0xDF28,
+        TerminalID = 0xDF29,
+        MerchantID = 0xDF2A, 
+        MerchantName = 0xDF2B,
+        AdditionalAmount = 0xDF36,
+        BatchNo = 0xDF3C,
+        Fee = 0xDF41,
+        ECRRefNo = 0xDF81,
+        CardHolderName = 0xDF82,
+        HostIndex = 0xDF83,
+        HostName = 0xDF84,
+        BatchTotal = 0xDF85,
+        AID =0x9F06,
+        AppName = 0x9F12,
+        TC = 0x9F26,
+        ATC =0x9F36,
+        CachBackPurchase = 0xDF86,
+        Password = 0xDF88,
+        PPPing = 0xDFA4,
+        PPBaudRate = 0xDFC1,
+        PPSerialBits = 0xDFC2,
+        PPSerialMode = 0xDFC3,
+        PPUndefined=0xDFC4,
+        VendorId = 0xDF71,
+        Account = 0xDF72,
+        IssuerName=0xDF89,
+        Debug = 0xDF90,
+        QRCode = 0xDF91,
+        Mobile = 0xDF92,
+        EncryptedPan = 0xDF93,
+        LottaryID = 0xDF94,
+        DDTD = 0xDF95,
+        CardName = 0xDF89,
+        DebugInfo = 0xDF90,
+        ISO8583ConType = 0xDF95,
+        ISO8583HostIP = 0xDF96,
+        ISO8583Port = 0xDF97,
+        ISO8583MsgLen = 0xDF98,
+        ISO8583Msg = 0xDF99,
+        MerchantIndex = 0xDF9A,
+        BinList = 0xDF9B
+    }
+}
