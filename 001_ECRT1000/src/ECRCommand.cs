@@ -18,9 +18,9 @@ namespace ECRT1000
     private Dictionary<ECRField, object> fields;
     private List<ECRField> fieldOrder;
 
-    public ECRCommand(byte cmdType)
+    public ECRCommand(fnName cmdType)
     {
-      CommandType = cmdType;
+      CommandType = (byte)cmdType;
       fields = new Dictionary<ECRField, object>();
       fieldOrder = new List<ECRField>();
     }
@@ -109,9 +109,8 @@ namespace ECRT1000
       else if (ECRHelper.isCurrency(type))
       {
         // Amounts go out in minor units as 12 BCD digits: 12.34 becomes 1234, then "000000001234",
-        // then 6 bytes. The cast truncates, so a binary rounding error such as 0.29*100 =
-        // 28.999... sends 28.
-        data = ECRHelper.strToBcd(((long)((double)value * 100)).ToString().PadLeft(12, '0'));
+        // then 6 bytes. Rounding to the nearest unit keeps 0.29*100 = 28.999... at 29.
+        data = ECRHelper.strToBcd(((long)Math.Round((double)value * 100)).ToString().PadLeft(12, '0'));
       }
       else if (ECRHelper.isASCII(type))
       {

@@ -69,7 +69,7 @@ namespace ELVERIA
             } else if (type == ECRField.Password) {
                 data = ECRHelper.strToBcd(((String)value).PadLeft(16, '0'));
             } else if (ECRHelper.isCurrency(type)) {
-                data = ECRHelper.strToBcd((((long)((((double)value) * 100.0)))).ToString().PadLeft(12, '0'));
+                data = ECRHelper.strToBcd((((long)Math.Round(((double)value) * 100.0))).ToString().PadLeft(12, '0'));
                 // Encode amount field with 2 decimal places.
             } else if(ECRHelper.isASCII(type)) {
                 data = Encoding.ASCII.GetBytes((String)value);
