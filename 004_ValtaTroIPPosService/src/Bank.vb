@@ -70,3 +70,18 @@ Public Class BankConverter
         Return MyBase.ConvertTo(context, culture, value, destType)
     End Function
 End Class
+
+''' <summary>
+''' Offers the machine's serial port names in the grid; another name can still be typed.
+''' </summary>
+Public Class PortNameConverter
+    Inherits StringConverter
+
+    Public Overrides Function GetStandardValuesSupported(context As ITypeDescriptorContext) As Boolean
+        Return True
+    End Function
+
+    Public Overrides Function GetStandardValues(context As ITypeDescriptorContext) As StandardValuesCollection
+        Return New StandardValuesCollection(IO.Ports.SerialPort.GetPortNames())
+    End Function
+End Class

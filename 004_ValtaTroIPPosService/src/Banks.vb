@@ -148,4 +148,63 @@ Public Class BanksConverter
         Return MyBase.ConvertTo(context, culture, value, destType)
     End Function
 End Class
+
+''' <summary>
+''' The grid row of the bank at index in banks, labelled with the bank's Name; the bank itself is
+''' edited through its own properties.
+''' </summary>
+Public Class BanksDescriptor
+    Inherits PropertyDescriptor
+
+    Private ReadOnly banks As Banks
+    Private ReadOnly index As Integer
+
+    Public Sub New(banks As Banks, index As Integer)
+        MyBase.New("#" & index.ToString(), Nothing)
+        Me.banks = banks
+        Me.index = index
+    End Sub
+
+    Public Overrides ReadOnly Property DisplayName As String
+        Get
+            Return banks(index).ToString()
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property ComponentType As Type
+        Get
+            Return GetType(Banks)
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property IsReadOnly As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property PropertyType As Type
+        Get
+            Return GetType(Bank)
+        End Get
+    End Property
+
+    Public Overrides Function CanResetValue(component As Object) As Boolean
+        Return False
+    End Function
+
+    Public Overrides Function GetValue(component As Object) As Object
+        Return banks(index)
+    End Function
+
+    Public Overrides Sub ResetValue(component As Object)
+    End Sub
+
+    Public Overrides Sub SetValue(component As Object, value As Object)
+    End Sub
+
+    Public Overrides Function ShouldSerializeValue(component As Object) As Boolean
+        Return True
+    End Function
+End Class
 #End Region

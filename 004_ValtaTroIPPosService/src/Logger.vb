@@ -27,7 +27,7 @@ Public Class Logger
     Public Property IsErrorEnabled As Boolean = True
     Public Property IsWarningEnabled As Boolean = True
 
-    Private Shared ReadOnly ConfigPath As String = System.AppDomain.CurrentDomain.BaseDirectory + "Logger.xml"
+    Private Shared ReadOnly ConfigPath As String = IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "Logger.xml")
     Private Shared ReadOnly CurrentLogger As Logger
 
 

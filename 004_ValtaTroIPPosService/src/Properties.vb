@@ -12,7 +12,7 @@ Public Class Properties
         Me.Banks = New Banks()
     End Sub
 
-    Private Shared ReadOnly SavedFilePath As String = System.AppDomain.CurrentDomain.BaseDirectory + "Properties.xml"
+    Private Shared ReadOnly SavedFilePath As String = IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "Properties.xml")
 
 
     ''' <summary>
