@@ -99,8 +99,9 @@ class Line:
 
     def send(self, seq, payload):
         size = len(payload) + 1
+        # The library's ACK is passed over by the next frame(): it may come after the library's
+        # next command, since the library writes it from its reader thread.
         os.write(self.fd, bytes([SOH, size >> 8, size & 0xFF, seq]) + payload + b"\xff")
-        self.read(1, 2)  # the library's ACK
 
     def ack(self, byte=ACK):
         os.write(self.fd, bytes([byte]))
@@ -174,7 +175,7 @@ class Terminal:
                 reply[TRANS_AMOUNT] = bcd("%012d" % amount)
             self.last = reply
         elif function == LAST_TRANSACTION:
-            reply = dict(self.last, **{k: v for k, v in reply.items() if k in (fields.keys() | {DATE, TIME})})
+            reply = {**self.last, **reply}
         else:
             if self.args.p400 and function in HOST_BOUND:
                 code = self.host(seq, function, None, self.trace)[1]
