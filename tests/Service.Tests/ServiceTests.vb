@@ -91,3 +91,17 @@ Public Class SettingsTests
         Assert.Equal("/dev/ttyS0", loaded.Banks.GetBank("dormenex").Port)
     End Sub
 End Class
+
+''' <summary>
+''' The factory's error paths, which reach the caller as error bodies.
+''' </summary>
+Public Class ECRFactoryTests
+
+    <Fact>
+    Public Sub ABankWithoutDeviceOrWithAPortThatWillNotOpenRaisesServiceException()
+        Assert.Equal(500, Assert.Throws(Of ServiceException)(Function() ECRFactory.Create(New Bank())).Status)
+        Dim ecr = ECRFactory.Create(New Bank() With {.Device = Device.P400, .Port = "/nonexistent/tty"})
+        Assert.Equal("CE0003", Assert.Throws(Of ServiceException)(Sub() ecr.Connect()).Code)
+        Assert.False(ecr.IsConnected)
+    End Sub
+End Class
