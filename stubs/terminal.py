@@ -24,9 +24,9 @@ import tty
 
 SOH, ACK, NACK = 0x01, 0x06, 0x15
 
-TRANS_AMOUNT, CARD_TYPE, TRACE, TIME, DATE = 0xDF04, 0xDF05, 0xDF0B, 0xDF0C, 0xDF0D
-PAN, RRN, AUTH_CODE, RESP_CODE, HOST_RESP_CODE = 0xDF02, 0xDF25, 0xDF26, 0xDF27, 0xDF28
-TERMINAL_ID, ADDITIONAL_AMOUNT, PASSWORD, BATCH_TOTAL = 0xDF29, 0xDF36, 0xDF88, 0xDF85
+TRANS_AMOUNT, TRACE, TIME, DATE = 0xDF04, 0xDF0B, 0xDF0C, 0xDF0D
+RRN, AUTH_CODE, RESP_CODE, HOST_RESP_CODE = 0xDF25, 0xDF26, 0xDF27, 0xDF28
+TERMINAL_ID, PASSWORD, BATCH_TOTAL = 0xDF29, 0xDF88, 0xDF85
 CARDHOLDER_NAME, DDTD, ISO_HOST_IP, ISO_PORT, ISO_MSG_LEN, ISO_MSG = 0xDF82, 0xDF95, 0xDF96, 0xDF97, 0xDF98, 0xDF99
 
 SALE, CASH, REFUND, CASHBACK, VOID, BALANCE, LOGON, PREAUTH, COMPLETION, PAYMENT = 1, 3, 4, 5, 6, 7, 9, 0x0A, 0x0B, 0x0C
@@ -190,8 +190,7 @@ class Terminal:
             elif function == IDCARD:
                 reply[CARDHOLDER_NAME] = b"CARD HOLDER"
         reply[RESP_CODE] = code.encode()
-        if HOST_RESP_CODE not in reply:
-            reply[HOST_RESP_CODE] = bcd(code if code.isdigit() else "99")
+        reply[HOST_RESP_CODE] = bcd(code)
         return bytes([1, function]) + b"".join(tlv(tag, value) for tag, value in reply.items())
 
     def serve(self):
