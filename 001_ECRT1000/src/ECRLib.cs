@@ -234,6 +234,15 @@ namespace ECRT1000
         {
             string fnName = "Disconnect()";
 
+            if (this.readThread != null)
+            {
+                // The reader stops before the port closes, so an ACK that it is still sending
+                // for the last reply never meets a closed port.
+                this.readThreadContinue = false;
+                Thread.Sleep(100); //Give time for current read to complete
+                readThread.Join();
+                readThread = null;
+            }
             if (this.port != null)
             {
                 if (port.IsOpen)
@@ -244,15 +253,6 @@ namespace ECRT1000
                     port.DiscardOutBuffer();
                     port.Close();
                 }
-            }
-            if (this.readThread != null)
-            {
-                // The port is closed before the flag is cleared. The read loop then only sleeps on
-                // the closed port until it sees the flag, and Join returns.
-                this.readThreadContinue = false;
-                Thread.Sleep(100); //Give time for current read to complete
-                readThread.Join();
-                readThread = null;
             }
             ECRLogger.logInfo(fnName, "disconnected.");
         }

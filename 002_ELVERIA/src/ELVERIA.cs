@@ -212,25 +212,25 @@ namespace ELVERIA
         }
 
         /// <summary>
-        /// Closes the port first and then stops the reader. While the port is closed the reader
-        /// only sleeps and checks its flag, so Join returns once the flag is cleared.
+        /// Stops the reader first and then closes the port, so an ACK that the reader is still
+        /// sending for the last reply never meets a closed port.
         /// </summary>
         public void Disconnect()
         {
             string str = "Disconnect()";
-            if (port != null && port.IsOpen)
-            {
-                port.DiscardInBuffer();
-                port.DiscardOutBuffer();
-                port.Close();
-            }
-
             if (readThread != null)
             {
                 readThreadContinue = false;
                 Thread.Sleep(100);
                 readThread.Join();
                 readThread = null;
+            }
+
+            if (port != null && port.IsOpen)
+            {
+                port.DiscardInBuffer();
+                port.DiscardOutBuffer();
+                port.Close();
             }
             ECRLogger.logInfo(str, "disconnected.");
         }
