@@ -1,5 +1,4 @@
 using System;
-using System.Reflection;
 using Xunit;
 
 namespace ECR.Tests
@@ -24,16 +23,22 @@ namespace ECR.Tests
 
         protected abstract dynamic NewLib();
 
+        /// <summary>The library's own type of that name, beside its ECRLib.</summary>
+        Type LibraryType(string name)
+        {
+            Type lib = ((object)ecr).GetType();
+            return lib.Assembly.GetType(lib.Namespace + "." + name);
+        }
+
         /// <summary>The library's own ECRField of that name.</summary>
         protected dynamic Field(string name)
         {
-            return Enum.Parse(((object)ecr).GetType().Assembly.GetType(((object)ecr).GetType().Namespace + ".ECRField"), name);
+            return Enum.Parse(LibraryType("ECRField"), name);
         }
 
         object Helper(string method, object value)
         {
-            Type helper = ((object)ecr).GetType().Assembly.GetType(((object)ecr).GetType().Namespace + ".ECRHelper");
-            return helper.GetMethod(method).Invoke(null, new[] { value });
+            return LibraryType("ECRHelper").GetMethod(method).Invoke(null, new[] { value });
         }
 
         protected void Approved(dynamic reply, double amount)
