@@ -219,6 +219,7 @@ namespace ECRT1000
             if (this.readThread == null)
             {
                 this.readThread = new Thread(backThreadPortRead);
+                this.readThread.IsBackground = true;
                 this.readThreadContinue = true;
                 readThread.Start();
             }
@@ -758,10 +759,12 @@ namespace ECRT1000
                 byte msgSeqNo = this.comSeqNo;
                 ECRCommand cmd = new ECRCommand(ECRT1000.fnName.BatchTotal);
                 if ((hostIndex != null)) cmd.addField(ECRField.HostIndex, hostIndex);
-                // HostIndex "0" and HostName "DEMOHOST" are added after any caller-supplied
-                // hostIndex.
-                cmd.addField(ECRField.HostIndex, "0");
-                cmd.addField(ECRField.HostName, "DEMOHOST");
+                // HostIndex "0" and HostName "DEMOHOST" go out only when the caller names no host.
+                else
+                {
+                    cmd.addField(ECRField.HostIndex, "0");
+                    cmd.addField(ECRField.HostName, "DEMOHOST");
+                }
                 byte[] msg = cmd.encode();
                 if (!sendMsg(msg))
                 {
@@ -804,6 +807,9 @@ namespace ECRT1000
             ECRLogger.logDebug(fnName, String.Format("seqNo = {0}, com port write = {1}", this.comSeqNo,
                                                 ECRHelper.bytesToHex(buffer)));
             port.Write(buffer, 0, buffer.Length);
+            // The next frame takes the next sequence number, so a late reply to this one is not
+            // matched to it.
+            IncSeqNo();
 
             // A send counts as successful only after the terminal answers with ACK. A NACK or
             // ACK_TIMEOUT of silence returns false, and the caller then gives up without waiting
@@ -862,8 +868,8 @@ namespace ECRT1000
         /// <returns>received message</returns>
         private ECRMessage receiveMsg(byte seqNo, long timeout)
         {
-            // Returns null if nothing with the matching sequence number arrives in time. Callers
-            // that read .fields straight away then throw.
+            // Returns null if nothing with the matching sequence number arrives in time, and the
+            // public calls then return null.
             string fnName = "receiveMsg";
 
             ECRMessage msg = null;
@@ -969,7 +975,7 @@ namespace ECRT1000
             string fnName = "Payment";
 
             // Unlike the other commands, this call has no try/catch, so port and encoding
-            // exceptions reach the caller.
+            // exceptions reach the caller. A reply that does not come in time gives null.
             byte msgSeqNo = this.comSeqNo;
             ECRCommand cmd = new ECRCommand(ECRT1000.fnName.Payment);
             cmd.addField(ECRField.TransAmount, totalAmount);
@@ -990,7 +996,7 @@ namespace ECRT1000
             }
             ECRMessage response = this.receiveMsg(msgSeqNo, this.MSG_TIMEOUT);
 
-            return response.fields;
+            return response?.fields;
         }
 
         private bool sendPing()
@@ -1009,8 +1015,9 @@ namespace ECRT1000
             }
 
             ECRMessage response = this.receiveMsg(msgSeqNo, this.MSG_TIMEOUT);
-            // The reply fields are only logged. The method returns true as soon as the ACK
-            // arrives.
+            // The reply fields are only logged. The method returns false when no reply comes in
+            // time.
+            if (response == null) return false;
             foreach (ECRField fld in response.fields.Keys)
             {
                 ECRLogger.logDebug(fnName, fld.ToString() + " = " + response.fields[fld].ToString());
@@ -1228,7 +1235,7 @@ namespace ECRT1000
 
             ECRMessage response = this.receiveMsg(msgSeqNo, this.MSG_TIMEOUT);
 
-            return response.fields;
+            return response?.fields;
         }
         /// <summary>
         /// Perform a VAT Transaction for specified JSON of customer debit card
@@ -1262,7 +1269,7 @@ namespace ECRT1000
 
             ECRMessage response = this.receiveMsg(msgSeqNo, this.MSG_TIMEOUT);
 
-            return response.fields;
+            return response?.fields;
         }
 
     }
