@@ -201,6 +201,8 @@ namespace ELVERIA
             if (readThread == null)
             {
                 readThread = new Thread(this.backThreadPortRead);
+                // A background reader does not keep the process alive once the caller is done.
+                readThread.IsBackground = true;
                 readThreadContinue = true;
                 readThread.Start();
             }
@@ -675,10 +677,12 @@ namespace ELVERIA
                 {
                     cmd.addField(ECRField.HostIndex, hostIndex);
                 }
-                // HostIndex "0" and HostName are added on every call, in addition to any hostIndex
-                // given.
-                cmd.addField(ECRField.HostIndex, "0");
-                cmd.addField(ECRField.HostName, "DEMOHOST");
+                // HostIndex "0" and HostName go out only when no hostIndex is given.
+                else
+                {
+                    cmd.addField(ECRField.HostIndex, "0");
+                    cmd.addField(ECRField.HostName, "DEMOHOST");
+                }
 
                 if (sendMsg(cmd.encode()))
                 {
@@ -724,6 +728,8 @@ namespace ELVERIA
 
             ECRLogger.logDebug(str, string.Format("seqNo = {0}, com port write = {1} bytes", comSeqNo, compositeMsg.Length));
             port.Write(compositeMsg, 0, compositeMsg.Length);
+            // The next frame takes the next number, so a late reply to this one is not matched to it.
+            IncSeqNo();
 
             return receiveACK();
         }
@@ -877,9 +883,8 @@ namespace ELVERIA
             }
             if (sendMsg(cmd.encode()))
             {
-                // This method has no try block, so a timeout here reaches the caller as an
-                // exception rather than a null result.
-                return receiveMsg(seqNo, MSG_TIMEOUT).fields;
+                // A reply that does not come in time gives null.
+                return receiveMsg(seqNo, MSG_TIMEOUT)?.fields;
             }
             ECRLogger.logError(str, "failed");
             return null;
@@ -899,9 +904,9 @@ namespace ELVERIA
                 return false;
             }
 
-            // If no reply arrives, msg is null and reading its fields throws, since this method
-            // has no try block.
+            // If no reply arrives in time, the ping fails.
             ECRMessage msg = receiveMsg(seqNo, MSG_TIMEOUT);
+            if (msg == null) return false;
             foreach (ECRField key in msg.fields.Keys)
             {
                 ECRLogger.logDebug(str, key.ToString() + " = " + msg.fields[key].ToString());
@@ -993,6 +998,7 @@ namespace ELVERIA
                     {
                         ECRLogger.logError(str, "protocol error, invalid header byte: " + msgHeader);
                         port.DiscardInBuffer();
+                        msgHeader = -1;
                     }
                 }
                 else if (msgWordCount == -1)
@@ -1101,8 +1107,8 @@ namespace ELVERIA
 
             if (sendMsg(cmd.encode()))
             {
-                // There is no try block here, so a reply timeout comes out as an exception.
-                return receiveMsg(seqNo, MSG_TIMEOUT).fields;
+                // A reply that does not come in time gives null.
+                return receiveMsg(seqNo, MSG_TIMEOUT)?.fields;
             }
             ECRLogger.logError(str, "failed");
             return null;
@@ -1140,8 +1146,8 @@ namespace ELVERIA
 
             if (sendMsg(cmd.encode()))
             {
-                // There is no try block here, so a reply timeout comes out as an exception.
-                return receiveMsg(seqNo, MSG_TIMEOUT).fields;
+                // A reply that does not come in time gives null.
+                return receiveMsg(seqNo, MSG_TIMEOUT)?.fields;
             }
             ECRLogger.logError(str, "failed");
             return null;
