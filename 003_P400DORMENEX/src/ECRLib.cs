@@ -86,6 +86,7 @@ namespace P400DORMENEX
             if (readThread == null)
             {
                 readThread = new Thread(backThreadPortRead);
+                readThread.IsBackground = true;
                 readThreadContinue = true;
                 readThread.Start();
                 ECRLogger.logDebug(TAG, String.Format("Port [{0}]/[{1}]", portName, BaudRate));
@@ -654,6 +655,10 @@ namespace P400DORMENEX
                 if (ecrRefNo != null)
                 {
                     cmd.addField(ECRField.ECRRefNo, ecrRefNo);
+                }
+                if (merchantIndex != null)
+                {
+                    cmd.addField(ECRField.MerchantIndex, merchantIndex);
                 }
                 var msg = cmd.encode();
 
@@ -1517,8 +1522,11 @@ namespace P400DORMENEX
                 {
                     cmd.addField(ECRField.HostIndex, hostIndex);
                 }
-                cmd.addField(ECRField.HostIndex, "0");
-                cmd.addField(ECRField.HostName, "DEMOHOST");
+                else
+                {
+                    cmd.addField(ECRField.HostIndex, "0");
+                    cmd.addField(ECRField.HostName, "DEMOHOST");
+                }
                 if (merchantIndex != null)
                 {
                     cmd.addField(ECRField.MerchantIndex, merchantIndex);
@@ -1585,10 +1593,12 @@ namespace P400DORMENEX
 
             port.DiscardInBuffer();
             port.DiscardOutBuffer();
+            // The reply's queue is there before the frame goes out, so a reply right after the ACK
+            // finds it.
+            lock (rxMsgs) rxMsgs[seqNo] = new Queue<ECRMessage>();
             port.Write(frame, 0, frame.Length);
 
             bool acked = receiveACK(seqNo);
-            if (acked) rxMsgs[seqNo] = new Queue<ECRMessage>();
 
             return acked;
         }
@@ -1711,7 +1721,12 @@ namespace P400DORMENEX
                     ECRLogger.logDebug("StartClient SSL", String.Format("Sent: {0}", hexMessage.Length));
 
                     var response = String.Empty;
-                    bytes = sslStream.Read(hexResponse, 0, hexResponse.Length);
+                    // The reply starts with its two-byte length and may come in several pieces.
+                    int got = 0, read;
+                    while ((got < 2 || got < 2 + (hexResponse[0] << 8 | hexResponse[1]))
+                           && (read = sslStream.Read(hexResponse, got, hexResponse.Length - got)) > 0)
+                        got += read;
+                    bytes = got;
                     response = Encoding.ASCII.GetString(hexResponse, 0, bytes);
 
                     ECRLogger.logDebug("StartClient SSL", String.Format("Received: {0}", bytes));
@@ -1727,7 +1742,12 @@ namespace P400DORMENEX
                     ECRLogger.logDebug("StartClient TCP", String.Format("Sent: {0}", hexMessage.Length));
 
                     var response = String.Empty;
-                    bytes = networkStream.Read(hexResponse, 0, hexResponse.Length);
+                    // The reply starts with its two-byte length and may come in several pieces.
+                    int got = 0, read;
+                    while ((got < 2 || got < 2 + (hexResponse[0] << 8 | hexResponse[1]))
+                           && (read = networkStream.Read(hexResponse, got, hexResponse.Length - got)) > 0)
+                        got += read;
+                    bytes = got;
                     response = Encoding.ASCII.GetString(hexResponse, 0, bytes);
                     ECRLogger.logDebug("StartClient TCP", String.Format("Received: {0}", bytes));
 
@@ -1750,7 +1770,8 @@ namespace P400DORMENEX
             if (sslPolicyErrors == SslPolicyErrors.None)
                 return true;
 
-            // accept the host only when it presents the embedded certificate or one issued by it
+            // accept the host only when it presents the embedded certificate or one validly issued
+            // by it: a chain through it may lack only a trusted root
             try
             {
                 var pinned = new X509Certificate2(GetEmbeddedCertificate());
@@ -1758,6 +1779,11 @@ namespace P400DORMENEX
                     return true;
                 if (chain != null)
                 {
+                    foreach (X509ChainStatus status in chain.ChainStatus)
+                    {
+                        if (status.Status != X509ChainStatusFlags.UntrustedRoot)
+                            return false;
+                    }
                     foreach (X509ChainElement element in chain.ChainElements)
                     {
                         if (element.Certificate.Thumbprint == pinned.Thumbprint)
@@ -1878,6 +1904,7 @@ namespace P400DORMENEX
             while (true)
             {
                 res = receiveMsg(seqNo, MSG_TIMEOUT);
+                if (res == null) return null;
                 if (res.comFunctionID == (byte)ECRFunction.COMM_ISO8583)
                 {
 
@@ -1918,6 +1945,7 @@ namespace P400DORMENEX
             }
 
             var res = receiveMsg(seqNo, MSG_TIMEOUT);
+            if (res == null) return false;
             foreach (ECRField key in res.fields.Keys)
             {
                 ECRLogger.logDebug(TAG, key.ToString() + " = " + res.fields[key].ToString());
@@ -1987,7 +2015,7 @@ namespace P400DORMENEX
                     if ((type == ACK) || (type == NACK))
                     {
                         ECRLogger.logWarning(TAG, (type == ACK ? "ACK received" : "NACK received"));
-                        lock (rxMsgs)
+                        lock (ctrlMsgs)
                         {
                             ctrlMsgs.Enqueue(new ECRMessage((byte)type));
                         }
@@ -2101,7 +2129,7 @@ namespace P400DORMENEX
 
             res = receiveMsg(seqNo, MSG_TIMEOUT);
 
-            return res.fields;
+            return res?.fields;
         }
 
         public Dictionary<ECRField, object> VATMobile(string szJSon, string Mobile, string EncryptedPan, string szRRN, string ecrRefNo)
@@ -2143,7 +2171,7 @@ namespace P400DORMENEX
 
             res = receiveMsg(seqNo, MSG_TIMEOUT);
 
-            return res.fields;
+            return res?.fields;
         }
     }
 }
