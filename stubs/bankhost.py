@@ -4,8 +4,9 @@
 It listens on 127.0.0.1, plain TCP and TLS, and answers each ISO8583 request (two length bytes,
 MTI, binary bitmap, fixed-width ASCII fields 3, 4, 11 and 41, as terminal.py builds them) with the
 reply MTI and the same fields plus 38, an approval code derived from the request, and 39, the
-response code: 00, or 51 when the amount is over --limit. The TLS side uses the key kept here
-(bankhost.key) and the certificate that the library embeds (003_P400DORMENEX/src/sslcert.pem).
+response code: 00, or 51 when the amount is over --limit. The reply's length and the message go out
+in two pieces. The TLS side uses the key kept here (bankhost.key) and the certificate that the
+library embeds (003_P400DORMENEX/src/sslcert.pem).
 
   python3 stubs/bankhost.py --port 4202 --tls-port 4203 [--limit 500]
 """
@@ -14,6 +15,7 @@ import os
 import socketserver
 import ssl
 import threading
+import time
 
 HERE = os.path.dirname(os.path.abspath(__file__))
 WIDTHS = {3: 6, 4: 12, 11: 6, 38: 6, 39: 2, 41: 8}
@@ -44,7 +46,11 @@ def handler(limit):
                 if not chunk:
                     return
                 request += chunk
-            self.request.sendall(answer(request, limit))
+            reply = answer(request, limit)
+            # The length and the message go out as two pieces, as a host's TCP segments may.
+            self.request.sendall(reply[:2])
+            time.sleep(0.05)
+            self.request.sendall(reply[2:])
     return Handler
 
 

@@ -7,7 +7,8 @@ big-endian), the sequence byte, the payload (class byte, function byte, TLV fiel
 byte; ACK and NACK are single bytes. Every reply is computed from its command and from what the
 stand-in has done since it started: trace numbers count up, a Void needs a trace that it issued,
 BatchTotal and Settlement report what was done since the last settlement, and the balance follows
-the transactions. With --p400 a host-bound command is first relayed, as a COMM_ISO8583 frame,
+the transactions. Commands that come while it works on one are acknowledged at once and answered
+in turn. With --p400 a host-bound command is first relayed, as a COMM_ISO8583 frame,
 through the library to the bank-host stand-in (bankhost.py), whose answer goes into the reply.
 
   python3 stubs/terminal.py /tmp/ttyECR [--limit 500] [--p400 --host-port 4202 --ddtd TCP]
@@ -193,20 +194,29 @@ class Terminal:
         reply[HOST_RESP_CODE] = bcd(code)
         return bytes([1, function]) + b"".join(tlv(tag, value) for tag, value in reply.items())
 
+    def receive(self, timeout):
+        """Next command, acknowledged as the mode says."""
+        got = self.line.frame(timeout)
+        if got is not None and self.args.mode != "silent":
+            self.line.ack(NACK if self.args.mode == "nack" else ACK)
+        return got
+
     def serve(self):
+        waiting = []  # commands acknowledged while the terminal was busy, answered in turn
         while True:
-            got = self.line.frame(3600)
-            if got is None:
+            got = waiting.pop(0) if waiting else self.receive(3600)
+            if got is None or self.args.mode != "answer":
                 continue
             seq, payload = got
-            if self.args.mode == "silent":
-                continue
-            if self.args.mode == "nack":
-                self.line.ack(NACK)
-                continue
-            self.line.ack()
-            time.sleep(self.args.pause)
+            end = time.time() + self.args.pause
+            while time.time() < end:
+                more = self.receive(end - time.time())
+                if more is not None:
+                    waiting.append(more)
             reply = self.answer(seq, payload[1], parse_tlvs(payload[2:]))
+            if self.args.noise:
+                self.line.ack(0x3F)  # a stray byte on the line before the reply
+                time.sleep(0.1)
             self.line.send(seq, reply)
 
 
@@ -215,7 +225,9 @@ def main():
     parser.add_argument("link", help="path at which the serial port appears")
     parser.add_argument("--limit", type=float, help="amounts over this are declined (51)")
     parser.add_argument("--balance", type=float, default=1000.0, help="card balance at start")
-    parser.add_argument("--mode", choices=["answer", "nack", "silent"], default="answer")
+    parser.add_argument("--mode", choices=["answer", "nack", "silent", "mute"], default="answer",
+                        help="answer, refuse (nack), ignore (silent) or only acknowledge (mute) commands")
+    parser.add_argument("--noise", action="store_true", help="send a stray byte before each reply")
     parser.add_argument("--pause", type=float, default=0.2, help="seconds between an ACK and the reply")
     parser.add_argument("--p400", action="store_true", help="relay host-bound commands to the bank host")
     parser.add_argument("--host-ip", default="127.0.0.1")

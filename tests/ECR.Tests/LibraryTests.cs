@@ -1,4 +1,6 @@
 using System;
+using System.Diagnostics;
+using System.IO;
 using Xunit;
 
 namespace ECR.Tests
@@ -88,6 +90,7 @@ namespace ECR.Tests
         {
             Approved(ecr.Sale(10.0, "R1"), 10);
             dynamic batch = ecr.BatchTotal("01");
+            Assert.Equal("01 ", batch[Field("HostIndex")]);
             Assert.Equal("0001", batch[Field("BatchTotal")]);
             Approved(batch, 10);
             Approved(ecr.BalanceInquiry(), 990);
@@ -134,15 +137,67 @@ namespace ECR.Tests
         [Theory]
         [InlineData("nack")]
         [InlineData("silent")]
+        [InlineData("mute")]
         public void ATerminalThatRefusesOrSaysNothingGivesNull(string mode)
         {
             using (var refusing = StandIn.Terminal("--mode " + mode))
             {
                 dynamic lib = NewLib();
-                Assert.True(lib.Connect(refusing.Path, 19200, 8, System.IO.Ports.Parity.None, 2, 1));
+                Assert.True(lib.Connect(refusing.Path, 19200, 8, System.IO.Ports.Parity.None, 1, 1));
+                try
+                {
+                    Assert.Null(lib.Sale(10.0, "R1"));
+                    Assert.Null(lib.Payment(10.0, "INV1", "ACC1", "R2"));
+                    Assert.Null(lib.QRCode("{}", "99112233", null, null, "R3"));
+                    Assert.Null(lib.VATMobile("{}", "99112233", null, null, "R4"));
+                }
+                finally
+                {
+                    lib.Disconnect();
+                }
+            }
+        }
+
+        [Fact]
+        public void AStrayByteOnTheLineIsPassedOver()
+        {
+            using (var noisy = StandIn.Terminal(options + " --noise"))
+            {
+                dynamic lib = NewLib();
+                Assert.True(lib.Connect(noisy.Path, 19200, 8, System.IO.Ports.Parity.None, 5, 1));
                 dynamic reply = lib.Sale(10.0, "R1");
                 lib.Disconnect();
-                Assert.Null(reply);
+                Approved(reply, 10);
+            }
+        }
+
+        [Fact]
+        public void AReplyThatComesTooLateIsNotTakenForTheNextOne()
+        {
+            // The terminal answers 1.5 s after each command; the library waits 1 s.
+            using (var slow = StandIn.Terminal("--pause 1.5"))
+            {
+                dynamic lib = NewLib();
+                Assert.True(lib.Connect(slow.Path, 19200, 8, System.IO.Ports.Parity.None, 1, 1));
+                dynamic first = lib.Sale(10.0, "R1"), second = lib.Sale(20.0, "R2");
+                lib.Disconnect();
+                Assert.Null(first);
+                Assert.Null(second);
+            }
+        }
+
+        [Fact]
+        public void AProgramThatNeverDisconnectsStillEnds()
+        {
+            Type lib = ((object)ecr).GetType();
+            string script = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "ecr-" + Guid.NewGuid().ToString("N") + ".cs");
+            File.WriteAllText(script, "new " + lib.FullName + "().Connect(\"" + terminal.Path + "\");");
+            using (var program = Process.Start(new ProcessStartInfo("csharp", "-r:" + lib.Assembly.Location + " " + script) { UseShellExecute = false }))
+            {
+                bool ended = program.WaitForExit(30000);
+                if (!ended) program.Kill();
+                File.Delete(script);
+                Assert.True(ended);
             }
         }
 

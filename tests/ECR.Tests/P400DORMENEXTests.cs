@@ -58,6 +58,25 @@ namespace ECR.Tests
         }
 
         [Fact]
+        public void ACashBackGoesToTheMerchantAsked()
+        {
+            Assert.Equal("2", ecr.CashBack(30.0, 10.0, "R1", "2")[Field("MerchantIndex")]);
+        }
+
+        [Fact]
+        public void AReplyRightAfterTheAckIsTaken()
+        {
+            using (var quick = StandIn.Terminal("--p400 --pause 0 --host-port " + host.Port))
+            {
+                var lib = new P400DORMENEX.ECRLib();
+                Assert.True(lib.Connect(quick.Path, 19200, 8, System.IO.Ports.Parity.None, 5, 1));
+                var reply = lib.Sale(10, "R1");
+                lib.Disconnect();
+                Approved(reply, 10);
+            }
+        }
+
+        [Fact]
         public void TheBankHostAnswersOverTcpAndTls()
         {
             Assert.Equal("51", ecr.Sale(150.0, "R1")[Field("RespCode")]);
