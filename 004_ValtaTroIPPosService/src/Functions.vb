@@ -44,7 +44,7 @@ Public Module Functions
             Select Case AscW(chrInString)
                 Case 849 To 1299               '//------------- Cyrillic -------------//
                     Select Case AscW(chrInString)
-                        Case 12
+                        Case 1256
                             Outstring = Outstring + ChrW(170)
                         Case 1257
                             Outstring = Outstring + ChrW(186)

@@ -19,7 +19,7 @@ Public Class JsonIgnoreResolver
         Dim prop As JsonProperty = MyBase.CreateProperty(member, memberSerialization)
 
         If ignoreProps.Contains(prop.PropertyName) Then
-            prop.ShouldSerialize = Function(x) x >= True
+            prop.ShouldSerialize = Function(x) False
         End If
 
         Return prop

@@ -45,8 +45,9 @@ Public Class Properties
 
 
     ''' <summary>
-    ''' Unlike Logger.Load, this never creates the file. A missing or unreadable file yields
-    ''' defaults: port 8501, timeout 10 and no banks.
+    ''' Unlike Logger.Load, this never creates the file. A missing file yields defaults: port 8501,
+    ''' timeout 10 and no banks. An unreadable one raises its error, so that Start does not write
+    ''' defaults over the configured banks.
     ''' </summary>
     Public Shared Function Load() As Properties
 
@@ -59,7 +60,7 @@ Public Class Properties
                 settingsStream = IO.File.Open(Properties.SavedFilePath, FileMode.Open, FileAccess.Read)
                 Return CType(serializer.Deserialize(settingsStream), Properties)
             Catch ex As Exception
-                Return New Properties()
+                Throw
             Finally
                 If settingsStream IsNot Nothing Then settingsStream.Close()
                 If settingsStream IsNot Nothing Then settingsStream.Dispose()

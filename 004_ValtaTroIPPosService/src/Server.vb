@@ -17,9 +17,6 @@ Public Class Server
         ' Saving right after loading writes the current settings back before the host opens.
         serviceProperties = Properties.Load()
         serviceProperties.Save()
-        ' Active is set before Open, so IsAlive reads True even if Open throws.
-        Server.Active = True
-
         Server.host = New CorsEnabledWebServiceHost(GetType(PosWebService), New Uri() {New Uri(String.Format("http://localhost:{0}/", serviceProperties.Port))})
         Dim b = New WebHttpBinding()
 
@@ -28,6 +25,8 @@ Public Class Server
         Server.host.AddServiceEndpoint(GetType(ValtaTro.IPPos.Service.IPosWebService), b, "")
 
         Server.host.Open()
+        ' Active is set once the host is open, so IsAlive reads False if Open throws.
+        Server.Active = True
         Logger.Debug("Service is started.")
     End Sub
 

@@ -90,6 +90,18 @@ Public Class SettingsTests
         Assert.Equal(Device.P400, loaded.Banks.GetBank("dormenex").Device)
         Assert.Equal("/dev/ttyS0", loaded.Banks.GetBank("dormenex").Port)
     End Sub
+
+    <Fact>
+    Public Sub StartLeavesAnUnreadableSettingsFileAsItIs()
+        Dim file = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Properties.xml")
+        IO.File.WriteAllText(file, "<Properties><Banks><Bank>")
+        Try
+            Assert.Throws(Of InvalidOperationException)(Sub() Server.Start())
+        Finally
+            Server.Stop()
+        End Try
+        Assert.Equal("<Properties><Banks><Bank>", IO.File.ReadAllText(file))
+    End Sub
 End Class
 
 ''' <summary>
@@ -103,5 +115,27 @@ Public Class ECRFactoryTests
         Dim ecr = ECRFactory.Create(New Bank() With {.Device = Device.P400, .Port = "/nonexistent/tty"})
         Assert.Equal("CE0003", Assert.Throws(Of ServiceException)(Sub() ecr.Connect()).Code)
         Assert.False(ecr.IsConnected)
+    End Sub
+End Class
+
+''' <summary>
+''' The service's text conversions.
+''' </summary>
+Public Class TextTests
+
+    Private Class Card
+        Inherits JsonObject
+        Public Property Id As Integer
+        Public Property Name As String
+    End Class
+
+    <Fact>
+    Public Sub JsonObjectLeavesIdOut()
+        Assert.Equal("{""Name"":""A""}", New Card() With {.Id = 7, .Name = "A"}.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ToAnsiiMapsTheBarredO()
+        Assert.Equal(ChrW(170) & ChrW(186) & ChrW(192), ToAnsii(ChrW(1256) & ChrW(1257) & ChrW(1040)))
     End Sub
 End Class
