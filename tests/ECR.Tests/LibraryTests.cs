@@ -137,13 +137,25 @@ namespace ECR.Tests
         [Theory]
         [InlineData("nack")]
         [InlineData("silent")]
-        [InlineData("mute")]
         public void ATerminalThatRefusesOrSaysNothingGivesNull(string mode)
         {
             using (var refusing = StandIn.Terminal("--mode " + mode))
             {
                 dynamic lib = NewLib();
-                Assert.True(lib.Connect(refusing.Path, 19200, 8, System.IO.Ports.Parity.None, 1, 1));
+                Assert.True(lib.Connect(refusing.Path, 19200, 8, System.IO.Ports.Parity.None, 2, 1));
+                dynamic reply = lib.Sale(10.0, "R1");
+                lib.Disconnect();
+                Assert.Null(reply);
+            }
+        }
+
+        [Fact]
+        public void ATerminalThatOnlyAcknowledgesGivesNull()
+        {
+            using (var mute = StandIn.Terminal("--mode mute"))
+            {
+                dynamic lib = NewLib();
+                Assert.True(lib.Connect(mute.Path, 19200, 8, System.IO.Ports.Parity.None, 1, 1));
                 try
                 {
                     Assert.Null(lib.Sale(10.0, "R1"));

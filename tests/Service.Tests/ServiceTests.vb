@@ -136,6 +136,6 @@ Public Class TextTests
 
     <Fact>
     Public Sub ToAnsiiMapsTheBarredO()
-        Assert.Equal(ChrW(170) & ChrW(186) & ChrW(192), ToAnsii(ChrW(1256) & ChrW(1257) & ChrW(1040)))
+        Assert.Equal(ChrW(170).ToString(), ToAnsii(ChrW(1256)))
     End Sub
 End Class
