@@ -49,6 +49,19 @@ namespace ECR.Tests
             Assert.Equal(amount, (double)reply[Field("TransAmount")]);
         }
 
+        /// <summary>One Sale on a terminal of its own, started with these options.</summary>
+        protected dynamic SaleOn(string terminalOptions, double amount, int timeOut)
+        {
+            using (var other = StandIn.Terminal(terminalOptions))
+            {
+                dynamic lib = NewLib();
+                Assert.True(lib.Connect(other.Path, 19200, 8, System.IO.Ports.Parity.None, timeOut, 1));
+                dynamic reply = lib.Sale(amount, "R1");
+                lib.Disconnect();
+                return reply;
+            }
+        }
+
         public void Dispose()
         {
             ecr.Disconnect();
@@ -123,15 +136,9 @@ namespace ECR.Tests
         [Fact]
         public void AnAmountOverTheLimitIsDeclined()
         {
-            using (var limited = StandIn.Terminal(options + " --limit 100"))
-            {
-                dynamic lib = NewLib();
-                Assert.True(lib.Connect(limited.Path));
-                dynamic reply = lib.Sale(150.0, "R1");
-                lib.Disconnect();
-                Assert.Equal("51", reply[Field("RespCode")]);
-                Assert.False(reply.ContainsKey(Field("AuthCode")));
-            }
+            dynamic reply = SaleOn(options + " --limit 100", 150.0, 60);
+            Assert.Equal("51", reply[Field("RespCode")]);
+            Assert.False(reply.ContainsKey(Field("AuthCode")));
         }
 
         [Theory]
@@ -139,14 +146,7 @@ namespace ECR.Tests
         [InlineData("silent")]
         public void ATerminalThatRefusesOrSaysNothingGivesNull(string mode)
         {
-            using (var refusing = StandIn.Terminal("--mode " + mode))
-            {
-                dynamic lib = NewLib();
-                Assert.True(lib.Connect(refusing.Path, 19200, 8, System.IO.Ports.Parity.None, 2, 1));
-                dynamic reply = lib.Sale(10.0, "R1");
-                lib.Disconnect();
-                Assert.Null(reply);
-            }
+            Assert.Null(SaleOn("--mode " + mode, 10.0, 2));
         }
 
         [Fact]
@@ -173,14 +173,7 @@ namespace ECR.Tests
         [Fact]
         public void AStrayByteOnTheLineIsPassedOver()
         {
-            using (var noisy = StandIn.Terminal(options + " --noise"))
-            {
-                dynamic lib = NewLib();
-                Assert.True(lib.Connect(noisy.Path, 19200, 8, System.IO.Ports.Parity.None, 5, 1));
-                dynamic reply = lib.Sale(10.0, "R1");
-                lib.Disconnect();
-                Approved(reply, 10);
-            }
+            Approved(SaleOn(options + " --noise", 10.0, 5), 10);
         }
 
         [Fact]

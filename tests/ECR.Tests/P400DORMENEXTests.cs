@@ -66,14 +66,7 @@ namespace ECR.Tests
         [Fact]
         public void AReplyRightAfterTheAckIsTaken()
         {
-            using (var quick = StandIn.Terminal("--p400 --pause 0 --host-port " + host.Port))
-            {
-                var lib = new P400DORMENEX.ECRLib();
-                Assert.True(lib.Connect(quick.Path, 19200, 8, System.IO.Ports.Parity.None, 5, 1));
-                var reply = lib.Sale(10, "R1");
-                lib.Disconnect();
-                Approved(reply, 10);
-            }
+            Approved(SaleOn("--p400 --pause 0 --host-port " + host.Port, 10.0, 5), 10);
         }
 
         [Fact]
