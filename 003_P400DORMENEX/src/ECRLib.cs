@@ -1578,14 +1578,14 @@ namespace P400DORMENEX
 
         private bool sendMsg(byte seqNo, byte[] msg)
         {
-            string TAG = String.Format("WRITE");
+            string TAG = "WRITE";
 
             byte[] frame = new byte[msg.Length + 5];
             uint len = (uint)(msg.Length + 1);
-            frame[0] = ECRLib.SOH;
+            frame[0] = SOH;
             frame[1] = (byte)(len >> 8);
             frame[2] = (byte)len;
-            frame[3] = (byte)seqNo;
+            frame[3] = seqNo;
             Array.Copy(msg, 0, frame, 4, msg.Length);
             frame[frame.Length - 1] = 0xFF;
 
@@ -1598,32 +1598,30 @@ namespace P400DORMENEX
             lock (rxMsgs) rxMsgs[seqNo] = new Queue<ECRMessage>();
             port.Write(frame, 0, frame.Length);
 
-            bool acked = receiveACK(seqNo);
-
-            return acked;
+            return receiveACK(seqNo);
         }
 
         private bool receiveACK(int seqNo)
         {
-            string TAG = String.Format("CTRL");
+            string TAG = "CTRL";
 
             long elapsed = 0;
             long start = DateTime.Now.Ticks;
 
             while (elapsed < ACK_TIMEOUT)
             {
-                var res = receiveAck(ACK_TIMEOUT);
+                var res = receiveCtrlMsg(ACK_TIMEOUT);
                 if (res == null)
                 {
                     Thread.Sleep(1);
                 }
-                else if (res.comType == ECRLib.ACK)
+                else if (res.comType == ACK)
                 {
                     ECRLogger.logWarning(TAG, String.Format("ACK[{0}]", seqNo));
                     return true;
                 }
                 else
-                    if (res.comType == ECRLib.NACK)
+                    if (res.comType == NACK)
                 {
                     ECRLogger.logWarning(TAG, String.Format("NACK[{0}]", seqNo.ToString()));
                     return false;
@@ -1658,13 +1656,13 @@ namespace P400DORMENEX
                     ECRLogger.logError(TAG, "seqNo mismatch: " + seqNo.ToString() + " != " + res.comSeqNo.ToString() + ", skipping message");
                     res = null;
                 }
-                else if (res.comType == ECRLib.ACK)
+                else if (res.comType == ACK)
                 {
                     ECRLogger.logDebug(TAG, "received ACK");
                     break;
                 }
                 else
-                    if (res.comType == ECRLib.NACK)
+                    if (res.comType == NACK)
                 {
                     ECRLogger.logError(TAG, "received NACK");
                     break;
@@ -1720,14 +1718,12 @@ namespace P400DORMENEX
                     sslStream.Write(hexMessage, 0, hexMessage.Length);
                     ECRLogger.logDebug("StartClient SSL", String.Format("Sent: {0}", hexMessage.Length));
 
-                    var response = String.Empty;
                     // The reply starts with its two-byte length and may come in several pieces.
                     int got = 0, read;
                     while ((got < 2 || got < 2 + (hexResponse[0] << 8 | hexResponse[1]))
                            && (read = sslStream.Read(hexResponse, got, hexResponse.Length - got)) > 0)
                         got += read;
                     bytes = got;
-                    response = Encoding.ASCII.GetString(hexResponse, 0, bytes);
 
                     ECRLogger.logDebug("StartClient SSL", String.Format("Received: {0}", bytes));
                     networkStream.Close();
@@ -1741,14 +1737,12 @@ namespace P400DORMENEX
                     networkStream.Write(hexMessage, 0, hexMessage.Length);
                     ECRLogger.logDebug("StartClient TCP", String.Format("Sent: {0}", hexMessage.Length));
 
-                    var response = String.Empty;
                     // The reply starts with its two-byte length and may come in several pieces.
                     int got = 0, read;
                     while ((got < 2 || got < 2 + (hexResponse[0] << 8 | hexResponse[1]))
                            && (read = networkStream.Read(hexResponse, got, hexResponse.Length - got)) > 0)
                         got += read;
                     bytes = got;
-                    response = Encoding.ASCII.GetString(hexResponse, 0, bytes);
                     ECRLogger.logDebug("StartClient TCP", String.Format("Received: {0}", bytes));
 
 
@@ -1759,8 +1753,7 @@ namespace P400DORMENEX
             }
             catch (Exception ex)
             {
-                string tt = ex.ToString();
-                ECRLogger.logDebug("StartClient", tt);
+                ECRLogger.logDebug("StartClient", ex.ToString());
             }
             return bytes;
         }
@@ -1834,7 +1827,7 @@ namespace P400DORMENEX
             return res;
         }
 
-        private ECRMessage receiveAck(long timeout)
+        private ECRMessage receiveCtrlMsg(long timeout)
         {
             string TAG = "CTRL";
             ECRMessage res = null;
@@ -1974,19 +1967,19 @@ namespace P400DORMENEX
 
         private void backThreadSendACK()
         {
-            port.Write(new byte[] { ECRLib.ACK }, 0, 1);
-            ECRLogger.logDebug(String.Format("WRITE"), "ACK sent");
+            port.Write(new byte[] { ACK }, 0, 1);
+            ECRLogger.logDebug("WRITE", "ACK sent");
         }
 
         private void backThreadSendNACK()
         {
-            port.Write(new byte[] { ECRLib.NACK }, 0, 1);
-            ECRLogger.logError(String.Format("WRITE"), "NACK sent");
+            port.Write(new byte[] { NACK }, 0, 1);
+            ECRLogger.logError("WRITE", "NACK sent");
         }
 
         private void backThreadPortRead()
         {
-            string TAG = String.Format("READ", port.PortName);
+            string TAG = "READ";
 
             int type = -1;
             int len = -1;
@@ -2069,14 +2062,14 @@ namespace P400DORMENEX
                         lrc = port.ReadByte();
                     }
 
-                    ECRLogger.logWarning(String.Format("{0}", TAG), String.Format("HexData [{0}]", ECRHelper.bytesToHex(buff)));
+                    ECRLogger.logWarning(TAG, String.Format("HexData [{0}]", ECRHelper.bytesToHex(buff)));
 
                     lock (rxMsgs)
                     {
                         if (rxMsgs.ContainsKey((byte)seqNo))
                             rxMsgs[(byte)seqNo].Enqueue(new ECRMessage((byte)type, (byte)seqNo, buff));
                         else
-                            ECRLogger.logError(String.Format("{0}", TAG), String.Format("Queue with sequence number [{0}] not exist!", seqNo));
+                            ECRLogger.logError(TAG, String.Format("Queue with sequence number [{0}] not exist!", seqNo));
                     }
 
                     backThreadSendACK();
