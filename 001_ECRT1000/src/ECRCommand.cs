@@ -122,7 +122,6 @@ namespace ECRT1000
       }
       else if (ECRHelper.isBinary(type))
       {
-        int len = ((byte[])value).Length;
         data = (byte[])value;
       }
       else

@@ -758,7 +758,7 @@ namespace ECRT1000
             {
                 byte msgSeqNo = this.comSeqNo;
                 ECRCommand cmd = new ECRCommand(ECRT1000.fnName.BatchTotal);
-                if ((hostIndex != null)) cmd.addField(ECRField.HostIndex, hostIndex);
+                if (hostIndex != null) cmd.addField(ECRField.HostIndex, hostIndex);
                 // HostIndex "0" and HostName "DEMOHOST" go out only when the caller names no host.
                 else
                 {
@@ -802,7 +802,7 @@ namespace ECRT1000
             buffer[3] = this.comSeqNo;
             Array.Copy(msg, 0, buffer, 4, msg.Length);
             // The trailing byte is always written as 0xFF.
-            buffer[buffer.Length - 1] = (byte)0xFF;
+            buffer[buffer.Length - 1] = 0xFF;
 
             ECRLogger.logDebug(fnName, String.Format("seqNo = {0}, com port write = {1}", this.comSeqNo,
                                                 ECRHelper.bytesToHex(buffer)));

@@ -76,7 +76,6 @@ namespace ELVERIA
             } else if (ECRHelper.isBCD(type)) {
                 data = ECRHelper.strToBcd((string)value);
             } else if (ECRHelper.isBinary(type)) {
-                int datalen = ((Byte[])value).Length;
                 data = (byte[])value;
             } else {
                 // Default to convert as ASCII string.

@@ -110,7 +110,6 @@ namespace P400DORMENEX
       }
       else if (ECRHelper.isBinary(type))
       {
-        int len = ((byte[])value).Length;
         data = (byte[])value;
       }
       else
