@@ -149,20 +149,20 @@ namespace ELVERIA
         /// </summary>
         static void DataReceivedHandler(Object sender, SerialDataReceivedEventArgs e)
         {
-            string str = "DataReceivedHandler";
+            string funcName = "DataReceivedHandler";
 
             SerialPort port = (SerialPort)sender;
-            ECRLogger.logError(str, port.ReadExisting());
+            ECRLogger.logError(funcName, port.ReadExisting());
         }
 
         public bool Connect(string portName = "COM1", int BaudRate = 19200,
             int Data = 8, Parity ParityNone = Parity.None, int TimeOut = 60, int AckTimeOut = 5)
         {
-            string str = "Connect";
+            string funcName = "Connect";
             // Returns false without touching the settings if the port is already open.
             if (port == null || port.IsOpen)
             {
-                ECRLogger.logError(str, "Serial port already connected");
+                ECRLogger.logError(funcName, "Serial port already connected");
                 return false;
             }
 
@@ -182,17 +182,17 @@ namespace ELVERIA
             }
             catch (UnauthorizedAccessException ex)
             {
-                ECRLogger.logError(str, ex.Message);
+                ECRLogger.logError(funcName, ex.Message);
                 return false;
             }
             catch (System.IO.IOException ex)
             {
-                ECRLogger.logError(str, ex.Message);
+                ECRLogger.logError(funcName, ex.Message);
                 return false;
             }
             catch (ArgumentException ex)
             {
-                ECRLogger.logError(str, ex.Message);
+                ECRLogger.logError(funcName, ex.Message);
                 return false;
             }
 
@@ -207,7 +207,7 @@ namespace ELVERIA
                 readThread.Start();
             }
 
-            ECRLogger.logInfo(str, string.Format("Connected to {0}, B.Rate {1}", portName, BaudRate));
+            ECRLogger.logInfo(funcName, string.Format("Connected to {0}, B.Rate {1}", portName, BaudRate));
 
             return true;
             
@@ -219,7 +219,7 @@ namespace ELVERIA
         /// </summary>
         public void Disconnect()
         {
-            string str = "Disconnect()";
+            string funcName = "Disconnect()";
             if (readThread != null)
             {
                 readThreadContinue = false;
@@ -234,7 +234,7 @@ namespace ELVERIA
                 port.DiscardOutBuffer();
                 port.Close();
             }
-            ECRLogger.logInfo(str, "disconnected.");
+            ECRLogger.logInfo(funcName, "disconnected.");
         }
 
         public bool isConnected()
@@ -244,7 +244,7 @@ namespace ELVERIA
 
         public Dictionary<ECRField, Object> Sale(double amount, String ecrRefNo)
         {
-            string str = "Sale()";
+            string funcName = "Sale()";
             try
             {
                 // The sequence number is copied before sending so the reply can be matched against
@@ -260,24 +260,24 @@ namespace ELVERIA
 
                 if (!sendMsg(cmd.encode()))
                 {
-                    ECRLogger.logError(str, "failed");
+                    ECRLogger.logError(funcName, "failed");
                     return null;
                 }
-                ECRLogger.logDebug(str, string.Format("MSG_TIMEOUT = {0}, ACK_TIMEOUT {1}", MSG_TIMEOUT, ACK_TIMEOUT));
+                ECRLogger.logDebug(funcName, string.Format("MSG_TIMEOUT = {0}, ACK_TIMEOUT {1}", MSG_TIMEOUT, ACK_TIMEOUT));
                 // If no reply comes in time, receiveMsg returns null and reading fields throws.
                 // The catch below turns that into a null result.
-                return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                return receiveMsg(seqNo, MSG_TIMEOUT).fields;
             }
             catch(Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> UMoney(double amount, String ecrRefNo, string bCard = "0")
         {
-            string str = "UMoney()";
+            string funcName = "UMoney()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -296,22 +296,22 @@ namespace ELVERIA
                 }
                 if (!sendMsg(cmd.encode()))
                 {
-                    ECRLogger.logError(str, "failed");
+                    ECRLogger.logError(funcName, "failed");
                     return null;
                 }
-                ECRLogger.logDebug(str, string.Format("MSG_TIMEOUT = {0}, ACK_TIMEOUT {1}", MSG_TIMEOUT, ACK_TIMEOUT));
-                return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                ECRLogger.logDebug(funcName, string.Format("MSG_TIMEOUT = {0}, ACK_TIMEOUT {1}", MSG_TIMEOUT, ACK_TIMEOUT));
+                return receiveMsg(seqNo, MSG_TIMEOUT).fields;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> Sale(double amount, bool enableFoodCard, String ecrRefNo)
         {
-            string str = "Sale()";
+            string funcName = "Sale()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -335,21 +335,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> Deposit(double amount, String ecrRefNo)
         {
-            string str = "Deposit()";
+            string funcName = "Deposit()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -363,21 +363,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> IDCard(String ecrRefNo)
         {
-            string str = "IDCard()";
+            string funcName = "IDCard()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -390,21 +390,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> CashAdv(double amount, string ecrRefNo)
         {
-            string str = "CashAdv()";
+            string funcName = "CashAdv()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -418,21 +418,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> Refund(double amount, String ecrRefNo)
         {
-            string str = "Refund()";
+            string funcName = "Refund()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -446,21 +446,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> CashBack(double totalAmount, double cashAmount, String ecrRefNo)
         {
-            string str = "CashBack()";
+            string funcName = "CashBack()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -476,21 +476,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch(Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> Void(String traceNum, String passw, String ecrRefNo)
         {
-            string str = "Void()";
+            string funcName = "Void()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -509,21 +509,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> PreAuthorization(double transAmount, String ecrRefNo)
         {
-            string str = "PreAuthorization()";
+            string funcName = "PreAuthorization()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -537,21 +537,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> Completion(double transAmount, String hostRefNo, String ecrRefNo)
         {
-            string str = "Completion()";
+            string funcName = "Completion()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -570,21 +570,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> Settlement(String hostIndex, String ecrRefNo)
         {
-            string str = "settlement()";
+            string funcName = "settlement()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -601,21 +601,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> BalanceInquiry()
         {
-            string str = "BalanceInquiry()";
+            string funcName = "BalanceInquiry()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -623,21 +623,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
         
         public Dictionary<ECRField, Object> Logon(String hostIndex, String ecrRefNo)
         {
-            string str = "Logon()";
+            string funcName = "Logon()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -654,21 +654,21 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
 
         public Dictionary<ECRField, Object> BatchTotal(String hostIndex)
         {
-            string str = "BatchTotal()";
+            string funcName = "BatchTotal()";
             try
             {
                 byte seqNo = comSeqNo;
@@ -686,14 +686,14 @@ namespace ELVERIA
 
                 if (sendMsg(cmd.encode()))
                 {
-                    return receiveMsg(seqNo, (long)MSG_TIMEOUT).fields;
+                    return receiveMsg(seqNo, MSG_TIMEOUT).fields;
                 }
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return null;
             }
             catch (Exception ex)
             {
-                ECRLogger.logException(str, ex);
+                ECRLogger.logException(funcName, ex);
                 return null;
             }
         }
@@ -701,7 +701,7 @@ namespace ELVERIA
         private bool sendMsg(byte[] msg)
         {
 
-            string str = "sendMsg()";
+            string funcName = "sendMsg()";
 
             // The frame is the payload plus five bytes: SOH, two length bytes, the sequence byte
             // in front and one trailing byte. A 10-byte payload gives a 15-byte frame.
@@ -726,7 +726,7 @@ namespace ELVERIA
 
             compositeMsg[compositeMsg.Length - 1] = 0xFF;
 
-            ECRLogger.logDebug(str, string.Format("seqNo = {0}, com port write = {1} bytes", comSeqNo, compositeMsg.Length));
+            ECRLogger.logDebug(funcName, string.Format("seqNo = {0}, com port write = {1} bytes", comSeqNo, compositeMsg.Length));
             port.Write(compositeMsg, 0, compositeMsg.Length);
             // The next frame takes the next number, so a late reply to this one is not matched to it.
             IncSeqNo();
@@ -736,11 +736,11 @@ namespace ELVERIA
 
         private bool receiveACK()
         {
-            string str = "receiveACK()";
+            string funcName = "receiveACK()";
             // Elapsed time is in milliseconds, because DateTime ticks are 100 ns and dividing by
-            // 10000 turns 50,000,000 ticks into 5000 ms.
+            // TicksPerMillisecond (10000) turns 50,000,000 ticks into 5000 ms.
             long elapsedTime = 0;
-            long dt = DateTime.Now.Ticks;
+            long start = DateTime.Now.Ticks;
 
             while (elapsedTime < ACK_TIMEOUT)
             {
@@ -753,21 +753,21 @@ namespace ELVERIA
                 }
                 else if (msg.comType == ACK)
                 {
-                    ECRLogger.logDebug(str, "ACK received");
+                    ECRLogger.logDebug(funcName, "ACK received");
                     return true;
                 }
                 else if (msg.comType == NACK)
                 {
-                    ECRLogger.logError(str, "NACK received");
+                    ECRLogger.logError(funcName, "NACK received");
                     return false;
                 }
                 else
                 {
-                    ECRLogger.logError(str, "skipping msg, ACK or NACK expected, seqNo = " + msg.comSeqNo);
+                    ECRLogger.logError(funcName, "skipping msg, ACK or NACK expected, seqNo = " + msg.comSeqNo);
                 }
-                elapsedTime = (DateTime.Now.Ticks - dt) / 10000;
+                elapsedTime = (DateTime.Now.Ticks - start) / TimeSpan.TicksPerMillisecond;
             }
-            ECRLogger.logInfo(str, "ACK timed out");
+            ECRLogger.logInfo(funcName, "ACK timed out");
             return false;
         }
 
@@ -777,10 +777,10 @@ namespace ELVERIA
         /// </summary>
         private ECRMessage receiveMsg(byte seqNo, long timeout)
         {
-            string str = "receiveMsg";
+            string funcName = "receiveMsg";
             ECRMessage msg = null;
             long elapsedTime = 0;
-            long dt = DateTime.Now.Ticks;
+            long start = DateTime.Now.Ticks;
 
             while (elapsedTime < timeout)
             {
@@ -793,30 +793,30 @@ namespace ELVERIA
                 }
                 else if (seqNo != msg.comSeqNo)
                 {
-                    ECRLogger.logError(str, "seqNo mismatch: " + seqNo + " != " + msg.comSeqNo + ", skipping message");
+                    ECRLogger.logError(funcName, "seqNo mismatch: " + seqNo + " != " + msg.comSeqNo + ", skipping message");
                     msg = null;
                 }
                 else if (msg.comType == ACK)
                 {
-                    ECRLogger.logDebug(str, "received ACK");
+                    ECRLogger.logDebug(funcName, "received ACK");
                     break;
                 }
                 else if (msg.comType == NACK)
                 {
-                    ECRLogger.logError(str, "received NACK");
+                    ECRLogger.logError(funcName, "received NACK");
                     break;
                 }
                 else
                 {
-                    ECRLogger.logDebug(str, "received MESSAGE");
+                    ECRLogger.logDebug(funcName, "received MESSAGE");
                     break;
                 }
-                elapsedTime = (DateTime.Now.Ticks - dt) / 10000;
+                elapsedTime = (DateTime.Now.Ticks - start) / TimeSpan.TicksPerMillisecond;
             }
             
             if (msg == null)
             {
-                ECRLogger.logError(str, "timed out");
+                ECRLogger.logError(funcName, "timed out");
             }
             return msg;
         }
@@ -827,10 +827,10 @@ namespace ELVERIA
         /// </summary>
         private ECRMessage receiveMsg(long timeout)
         {
-            string str = "receiveMsg";
+            string funcName = "receiveMsg";
             ECRMessage msg = null;
             long elapsedTime = 0;
-            long dt = DateTime.Now.Ticks;
+            long start = DateTime.Now.Ticks;
 
             while (elapsedTime < timeout)
             {
@@ -848,22 +848,22 @@ namespace ELVERIA
                 }
                 else
                 {
-                    ECRLogger.logDebug(str, "received RESPONSE");
+                    ECRLogger.logDebug(funcName, "received RESPONSE");
                     break;
                 }
-                elapsedTime = (DateTime.Now.Ticks - dt) / 10000;
+                elapsedTime = (DateTime.Now.Ticks - start) / TimeSpan.TicksPerMillisecond;
             }
 
             if (msg == null)
             {
-                ECRLogger.logDebug(str, "timed out");
+                ECRLogger.logDebug(funcName, "timed out");
             }
             return msg;
         }
 
         public Dictionary<ECRField, Object> Payment(double totalAmount, String szInvoice, String szAccount, String ecrRefNo)
         {
-            string str = "Payment";
+            string funcName = "Payment";
             byte seqNo = comSeqNo;
             ECRCommand cmd = new ECRCommand((byte)fnName.Payment);
 
@@ -886,13 +886,13 @@ namespace ELVERIA
                 // A reply that does not come in time gives null.
                 return receiveMsg(seqNo, MSG_TIMEOUT)?.fields;
             }
-            ECRLogger.logError(str, "failed");
+            ECRLogger.logError(funcName, "failed");
             return null;
         }
 
         private bool sendPing()
         {
-            string str = "sendPing()";
+            string funcName = "sendPing()";
             byte seqNo = comSeqNo;
             ECRCommand cmd = new ECRCommand((byte)fnName.Ping);
             // Ping and sendPong send the same command with PPPing set to "0000".
@@ -900,7 +900,7 @@ namespace ELVERIA
 
             if (!sendMsg(cmd.encode()))
             {
-                ECRLogger.logError(str, "failed");
+                ECRLogger.logError(funcName, "failed");
                 return false;
             }
 
@@ -909,14 +909,14 @@ namespace ELVERIA
             if (msg == null) return false;
             foreach (ECRField key in msg.fields.Keys)
             {
-                ECRLogger.logDebug(str, key.ToString() + " = " + msg.fields[key].ToString());
+                ECRLogger.logDebug(funcName, key.ToString() + " = " + msg.fields[key].ToString());
             }
             return true;
         }
 
         private ECRMessage sendPong()
         {
-            string str = "sendPong()";
+            string funcName = "sendPong()";
             byte seqNo = comSeqNo;
             ECRCommand cmd = new ECRCommand((byte)fnName.Ping);
             cmd.addField(ECRField.PPPing, "0000");
@@ -925,7 +925,7 @@ namespace ELVERIA
             {
                 return receiveMsg(seqNo, MSG_TIMEOUT);
             }
-            ECRLogger.logError(str, "failed");
+            ECRLogger.logError(funcName, "failed");
             return null;
         }
 
@@ -947,9 +947,9 @@ namespace ELVERIA
         /// </summary>
         private void backThreadPortRead()
         {
-            string str = "backThreadPortRead()";
+            string funcName = "backThreadPortRead()";
 
-            ECRLogger.logDebug(str, "serial port read thread started");
+            ECRLogger.logDebug(funcName, "serial port read thread started");
 
             int msgHeader = -1;
             int msgWordCount = -1;
@@ -983,7 +983,7 @@ namespace ELVERIA
                     // are queued as their own messages and the parser starts again at a header.
                     if (msgHeader == ACK || msgHeader == NACK)
                     {
-                        ECRLogger.logDebug(str, msgHeader == ACK ? "ACK received" : "NACK received");
+                        ECRLogger.logDebug(funcName, msgHeader == ACK ? "ACK received" : "NACK received");
                         lock (rxMsgs)
                         {
                             rxMsgs.Enqueue(new ECRMessage((byte)msgHeader));
@@ -992,11 +992,11 @@ namespace ELVERIA
                     }
                     else if (msgHeader == SOH)
                     {
-                        ECRLogger.logDebug(str, "SOH received");
+                        ECRLogger.logDebug(funcName, "SOH received");
                     }
                     else
                     {
-                        ECRLogger.logError(str, "protocol error, invalid header byte: " + msgHeader);
+                        ECRLogger.logError(funcName, "protocol error, invalid header byte: " + msgHeader);
                         port.DiscardInBuffer();
                         msgHeader = -1;
                     }
@@ -1016,7 +1016,7 @@ namespace ELVERIA
                         // dropped and parsing restarts at a header.
                         if (msgWordCount < 1)
                         {
-                            ECRLogger.logError(str, "protocol error, invalid message length: " + msgWordCount);
+                            ECRLogger.logError(funcName, "protocol error, invalid message length: " + msgWordCount);
                             port.DiscardInBuffer();
                             msgHeader = msgWordCount = -1;
                         }
@@ -1025,7 +1025,7 @@ namespace ELVERIA
                 else if (msgSeqNo == -1)
                 {
                     msgSeqNo = port.ReadByte();
-                    ECRLogger.logDebug(str, "seqNo = " + msgSeqNo);
+                    ECRLogger.logDebug(funcName, "seqNo = " + msgSeqNo);
                 }
                 else if (msgData == null)
                 {
@@ -1052,12 +1052,12 @@ namespace ELVERIA
                     {
                         msgChecksum = port.ReadByte();
                     }
-                    ECRLogger.logInfo(str, string.Format("received msg: msgHeader = {0}, msgWordCount = {1}, msgSeqNo = {2}, msgChecksum = {3}, msgData = {4}",
+                    ECRLogger.logInfo(funcName, string.Format("received msg: msgHeader = {0}, msgWordCount = {1}, msgSeqNo = {2}, msgChecksum = {3}, msgData = {4}",
                         msgHeader, msgWordCount, msgSeqNo, msgChecksum, ECRHelper.bytesToHex(msgData)));
 
                     lock (rxMsgs)
                     {
-                        ECRLogger.logInfo(str, "Call Here");
+                        ECRLogger.logInfo(funcName, "Call Here");
                         rxMsgs.Enqueue(new ECRMessage((byte)msgHeader, (byte)msgSeqNo, msgData));
                     }
                     // The terminal gets an ACK only after the message is queued, so a caller
@@ -1070,7 +1070,7 @@ namespace ELVERIA
                 }
             }
 
-            ECRLogger.logDebug(str, "Read thread stopped");
+            ECRLogger.logDebug(funcName, "Read thread stopped");
         }
 
 
@@ -1078,7 +1078,7 @@ namespace ELVERIA
         //QRCODE
         public Dictionary<ECRField, Object> QRCode(String szJSon, string Mobile, String EncryptedPan, string szRRN, String ecrRefNo)
         {
-            string str = "SendJSon()";
+            string funcName = "SendJSon()";
             byte seqNo = comSeqNo;
             // Command code 37 has no name in fnName. Only fields whose arguments are non-null are
             // sent.
@@ -1110,7 +1110,7 @@ namespace ELVERIA
                 // A reply that does not come in time gives null.
                 return receiveMsg(seqNo, MSG_TIMEOUT)?.fields;
             }
-            ECRLogger.logError(str, "failed");
+            ECRLogger.logError(funcName, "failed");
             return null;
 
         
@@ -1118,7 +1118,7 @@ namespace ELVERIA
         
         public Dictionary<ECRField, Object> VATMobile(String szJSon, string Mobile, String EncryptedPan, string szRRN, String ecrRefNo)
         {
-            string str = "VATMobile()";
+            string funcName = "VATMobile()";
             byte seqNo = comSeqNo;
             // Command code 38 has no name in fnName. Fields are added the same way as in QRCode.
             ECRCommand cmd = new ECRCommand(38);
@@ -1149,7 +1149,7 @@ namespace ELVERIA
                 // A reply that does not come in time gives null.
                 return receiveMsg(seqNo, MSG_TIMEOUT)?.fields;
             }
-            ECRLogger.logError(str, "failed");
+            ECRLogger.logError(funcName, "failed");
             return null;
 
 
