@@ -24,22 +24,22 @@ namespace ELVERIA
         public byte[] encode() {
             // Encode
             int totalBytesLen = 0;
-            ArrayList tableBytes = new ArrayList();
+            ArrayList encodedFields = new ArrayList();
             foreach (ECRField fieldType in fieldOrder)
             {
                 ECRLogger.logDebug("Encode",fieldType.ToString());
                 byte[] data = encodeField(fieldType, fields[fieldType]);
                 ECRLogger.logDebug("Encode", String.Format("values {0}", ECRHelper.bytesToHex(data)));
                 totalBytesLen += data.Length;
-                tableBytes.Add(data);
+                encodedFields.Add(data);
             }
             byte[] bytes = new byte[totalBytesLen + 2];
             bytes[0] = ECRCommand.ClassType;
             bytes[1] = CommandType;
             int offset = 2;
-            foreach (byte[] tableBytes2 in tableBytes) {
-                System.Array.Copy(tableBytes2, 0, bytes, offset, tableBytes2.Length);
-                offset += tableBytes2.Length;
+            foreach (byte[] encodedField in encodedFields) {
+                System.Array.Copy(encodedField, 0, bytes, offset, encodedField.Length);
+                offset += encodedField.Length;
             }
             return bytes;
         }
@@ -69,7 +69,7 @@ namespace ELVERIA
             } else if (type == ECRField.Password) {
                 data = ECRHelper.strToBcd(((String)value).PadLeft(16, '0'));
             } else if (ECRHelper.isCurrency(type)) {
-                data = ECRHelper.strToBcd((((long)Math.Round(((double)value) * 100.0))).ToString().PadLeft(12, '0'));
+                data = ECRHelper.strToBcd(((long)Math.Round((double)value * 100.0)).ToString().PadLeft(12, '0'));
                 // Encode amount field with 2 decimal places.
             } else if(ECRHelper.isASCII(type)) {
                 data = Encoding.ASCII.GetBytes((String)value);

@@ -69,14 +69,14 @@ namespace ELVERIA
             byte[] bcd = new byte[str.Length / 2 + str.Length % 2];
             for (int i = 0; i < str.Length / 2; i++)
             {
-                int value1 = Convert.ToInt32(str[i * 2]);
-                int value2 = Convert.ToInt32(str[i * 2 + 1]);
-                bcd[i] = (byte)((value1 << 4) | value2 & 0x0F);
+                int hi = Convert.ToInt32(str[i * 2]);
+                int lo = Convert.ToInt32(str[i * 2 + 1]);
+                bcd[i] = (byte)((hi << 4) | lo & 0x0F);
             }
             if (str.Length % 2 == 1)
             {
-                int value1 = Convert.ToInt32(str[str.Length - 1]);
-                bcd[bcd.Length - 1] = (byte)((value1 << 4) | 0x0F);
+                int hi = Convert.ToInt32(str[str.Length - 1]);
+                bcd[bcd.Length - 1] = (byte)((hi << 4) | 0x0F);
             }
             return bcd;
         }
@@ -86,10 +86,10 @@ namespace ELVERIA
             StringBuilder temp = new StringBuilder(bytes.Length * 2);
             for (int i = 0; i < bytes.Length; i++)
             {
-                byte value1 = (byte)((bytes[i] & 0xF0) >> 4);
-                byte value2 = (byte)(bytes[i] & 0x0F);
-                if (value1 == 0x0F) { temp.Append('*'); } else { temp.Append(value1); }
-                if (value2 == 0x0F) { temp.Append('*'); } else { temp.Append(value2); }
+                byte hi = (byte)((bytes[i] & 0xF0) >> 4);
+                byte lo = (byte)(bytes[i] & 0x0F);
+                if (hi == 0x0F) { temp.Append('*'); } else { temp.Append(hi); }
+                if (lo == 0x0F) { temp.Append('*'); } else { temp.Append(lo); }
             }
             return temp.ToString();
         }

@@ -20,13 +20,12 @@ namespace ELVERIA
           
         public ECRMessage(byte msgType, byte msgSeqNo, byte[] dataBytes) {
             string funcName = "ECRMessage()";
-            String debugTitle = funcName;
             this.comType = msgType;
             this.comSeqNo = msgSeqNo;
             this.comClass = dataBytes[0];
             this.comFunctionID = dataBytes[1];
             this.fields = new Dictionary<ECRField, Object>();
-            ECRLogger.logDebug(debugTitle, string.Format("Class {0}, Function {1:x}",dataBytes[0], dataBytes[1]));
+            ECRLogger.logDebug(funcName, string.Format("Class {0}, Function {1:x}",dataBytes[0], dataBytes[1]));
             // decode Key Value
             int actTableLen = 0;
             int actValueLen = 0;
@@ -34,7 +33,7 @@ namespace ELVERIA
             {
                 if (offset + 3 > dataBytes.Length)
                 {
-                    ECRLogger.logDebug(debugTitle, String.Format("parse error, truncated TLV header at offset {0}, length {1}", offset, dataBytes.Length));
+                    ECRLogger.logDebug(funcName, String.Format("parse error, truncated TLV header at offset {0}, length {1}", offset, dataBytes.Length));
                     return;
                 }
                 int fieldID = (dataBytes[offset + 0] << 8) + dataBytes[offset + 1];
@@ -51,13 +50,13 @@ namespace ELVERIA
                         case 0x83: actTableLen = 6; break;
                         case 0x84: actTableLen = 7; break;
                         default:
-                            ECRLogger.logError(debugTitle, String.Format("parse error, invalid TLV length tag {0:x}, currLenTag {1}", fieldID, fieldLen)
+                            ECRLogger.logError(funcName, String.Format("parse error, invalid TLV length tag {0:x}, currLenTag {1}", fieldID, fieldLen)
                             );
                             return;
                     }
                     if (offset + actTableLen > dataBytes.Length)
                     {
-                        ECRLogger.logDebug(debugTitle, String.Format("parse error, truncated TLV header at offset {0}, length {1}", offset, dataBytes.Length));
+                        ECRLogger.logDebug(funcName, String.Format("parse error, truncated TLV header at offset {0}, length {1}", offset, dataBytes.Length));
                         return;
                     }
                     actValueLen = 0;
@@ -68,17 +67,17 @@ namespace ELVERIA
                 }
                 if (actValueLen < 0 || actValueLen > dataBytes.Length - offset - actTableLen)
                 {
-                    ECRLogger.logDebug(debugTitle, String.Format("parse error, invalid TLV length {1} {2}, currTag {0:x}",fieldID, actTableLen + actValueLen, dataBytes.Length));
+                    ECRLogger.logDebug(funcName, String.Format("parse error, invalid TLV length {1} {2}, currTag {0:x}",fieldID, actTableLen + actValueLen, dataBytes.Length));
                     return;
                 }
                 if (Enum.IsDefined(typeof(ECRField), fieldID))
                 {
-                    ECRLogger.logDebug(debugTitle, String.Format("Tag: {0:x}, offset {1}, currValueLen {2}",fieldID, offset + actTableLen, actValueLen));
+                    ECRLogger.logDebug(funcName, String.Format("Tag: {0:x}, offset {1}, currValueLen {2}",fieldID, offset + actTableLen, actValueLen));
                     fields[(ECRField)fieldID] = decodeField((ECRField)fieldID, dataBytes, offset + actTableLen, actValueLen);
                 }
                 else
                 {
-                    ECRLogger.logDebug(debugTitle, String.Format("undefined TLV tag: {0:x}", fieldID));
+                    ECRLogger.logDebug(funcName, String.Format("undefined TLV tag: {0:x}", fieldID));
                 }
             }
         }
