@@ -61,11 +61,11 @@ Public Class BankConverter
     ''' </summary>
     Public Overloads Overrides Function ConvertTo(context As ITypeDescriptorContext, culture As System.Globalization.CultureInfo, value As Object, destType As Type) As Object
         If (TypeOf value Is Bank) Then
-            Dim ud As Bank = CType(value, Bank)
-            If (ud Is Nothing) Then
+            Dim bank As Bank = CType(value, Bank)
+            If (bank Is Nothing) Then
                 Return String.Empty
             End If
-            Return ud.ToString()
+            Return bank.ToString()
         End If
         Return MyBase.ConvertTo(context, culture, value, destType)
     End Function

@@ -142,8 +142,8 @@ Public Class BanksConverter
 
     Public Overloads Overrides Function ConvertTo(context As ITypeDescriptorContext, culture As System.Globalization.CultureInfo, value As Object, destType As Type) As Object
         If (TypeOf value Is Banks) Then
-            Dim ud As Banks = CType(value, Banks)
-            Return ud.ToString()
+            Dim banks As Banks = CType(value, Banks)
+            Return banks.ToString()
         End If
         Return MyBase.ConvertTo(context, culture, value, destType)
     End Function

@@ -65,10 +65,10 @@ Public Module Functions
                         Case 1111
                             Outstring = Outstring + ChrW(191)
                         Case Else
-                            Outstring = Outstring + ChrW((AscW(chrInString) - 848))
+                            Outstring = Outstring + ChrW(AscW(chrInString) - 848)
                     End Select
                 Case 1 To 255                  '//------------- Latin ------------//
-                    Outstring = Outstring + ChrW(AscW(chrInString))
+                    Outstring = Outstring + chrInString
             End Select
         Next
         Return Outstring
@@ -100,7 +100,7 @@ Public Module Functions
                 Case 192 To 255
                     Outstring = Outstring + ChrW(AscW(chrInString) + 848)
                 Case Else
-                    Outstring = Outstring + ChrW(AscW(chrInString))
+                    Outstring = Outstring + chrInString
             End Select
         Next
         Return Outstring
@@ -246,7 +246,7 @@ Public Module Functions
     ''' returns False.
     ''' </summary>
     Public Function IsUUID(ByVal uuid As String) As Boolean
-        Dim nn As Guid
-        Return Guid.TryParse(uuid, nn)
+        Dim parsed As Guid
+        Return Guid.TryParse(uuid, parsed)
     End Function
 End Module

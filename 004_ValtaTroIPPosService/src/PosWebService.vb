@@ -68,9 +68,9 @@ Public Class PosWebService
             ' A missing RefNo is sent to the terminal as an empty string.
             Dim resp As Dictionary(Of String, String) = ecr.Sale(data.Amount, NVL(data.RefNo, ""))
 
-            Dim jserials As New JavaScriptSerializer()
+            Dim serializer As New JavaScriptSerializer()
 
-            Dim json As String = jserials.Serialize(resp)
+            Dim json As String = serializer.Serialize(resp)
 
             Return CreateResponse(id, 200, json)
 

@@ -59,8 +59,6 @@ Public Class Properties
             Try
                 settingsStream = IO.File.Open(Properties.SavedFilePath, FileMode.Open, FileAccess.Read)
                 Return CType(serializer.Deserialize(settingsStream), Properties)
-            Catch ex As Exception
-                Throw
             Finally
                 If settingsStream IsNot Nothing Then settingsStream.Close()
                 If settingsStream IsNot Nothing Then settingsStream.Dispose()

@@ -18,11 +18,11 @@ Public Class Server
         serviceProperties = Properties.Load()
         serviceProperties.Save()
         Server.host = New CorsEnabledWebServiceHost(GetType(PosWebService), New Uri() {New Uri(String.Format("http://localhost:{0}/", serviceProperties.Port))})
-        Dim b = New WebHttpBinding()
+        Dim binding = New WebHttpBinding()
 
         ' No security matches the plain http base address; transport security would need https.
-        b.Security.Mode = WebHttpSecurityMode.None
-        Server.host.AddServiceEndpoint(GetType(ValtaTro.IPPos.Service.IPosWebService), b, "")
+        binding.Security.Mode = WebHttpSecurityMode.None
+        Server.host.AddServiceEndpoint(GetType(IPosWebService), binding, "")
 
         Server.host.Open()
         ' Active is set once the host is open, so IsAlive reads False if Open throws.
