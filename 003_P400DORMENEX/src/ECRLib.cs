@@ -1498,8 +1498,8 @@ namespace P400DORMENEX
 
                 var cmd = new ECRCommand(ECRFunction.COMM_ISO8583);
                 cmd.addField(ECRField.ISO8583Msg, ShortResponse);
-                var msg1 = cmd.encode();
-                if (sendMsg(seqNo, msg1) == false)
+                var replyMsg = cmd.encode();
+                if (sendMsg(seqNo, replyMsg) == false)
                 {
                     ECRLogger.logError(TAG, "failed");
                     return false;
