@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using System.Net.Sockets;
 using System.Net.Security;
-using System.Text;
 using System.Collections.Generic;
 using System.Threading;
 using System.Reflection;
